@@ -1,0 +1,6 @@
+namespace pelviRen.My
+{
+    internal partial class MyApplication
+    {
+    }
+}

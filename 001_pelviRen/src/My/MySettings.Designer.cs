@@ -1,0 +1,10 @@
+namespace pelviRen.My
+{
+    [global::System.Runtime.CompilerServices.CompilerGeneratedAttribute()]
+    [global::System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "16.0.0.0")]
+    internal sealed partial class MySettings :
+        global::System.Configuration.ApplicationSettingsBase
+    {
+
+    }
+}
