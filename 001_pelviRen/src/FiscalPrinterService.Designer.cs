@@ -518,10 +518,14 @@ namespace pelviRen
 
         private void BackupFile(FileInfo fi)
         {
+            string backupDirectory = Path.Combine(fi.DirectoryName, "Backup");
+            Directory.CreateDirectory(backupDirectory);
+            fi.CopyTo(Path.Combine(backupDirectory, fi.Name), true);
         }
 
         private void BackupFile(string fileName)
         {
+            BackupFile(new FileInfo(fileName));
         }
 
         private bool IsStringEmpty(string value)

@@ -21,8 +21,28 @@ namespace pelviRen.My
         }
     }
 
+    internal partial class MyComputer :
+        global::Microsoft.VisualBasic.Devices.Computer
+    {
+    }
+
     internal partial class MyProject
     {
+        private static readonly ThreadSafeObjectProvider<MyComputer> m_ComputerObjectProvider = new ThreadSafeObjectProvider<MyComputer>();
+
+        internal static MyComputer Computer
+        {
+            [global::System.Diagnostics.DebuggerHidden()]
+            get { return m_ComputerObjectProvider.GetInstance(); }
+        }
+
+        private static readonly ThreadSafeObjectProvider<MyApplication> m_AppObjectProvider = new ThreadSafeObjectProvider<MyApplication>();
+
+        internal static MyApplication Application
+        {
+            [global::System.Diagnostics.DebuggerHidden()]
+            get { return m_AppObjectProvider.GetInstance(); }
+        }
 
         [global::System.Runtime.CompilerServices.CompilerGeneratedAttribute()]
         [global::System.CodeDom.Compiler.GeneratedCodeAttribute("MyTemplate", "14.0.0.0")]

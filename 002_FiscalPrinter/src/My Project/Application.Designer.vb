@@ -1,0 +1,20 @@
+Namespace My
+
+  ' Set up as the service's MyApplication is; the My template's Main runs it, and it opens FormMain.
+  Partial Friend Class MyApplication
+
+    <Global.System.Diagnostics.DebuggerStepThroughAttribute()>
+    Public Sub New()
+      MyBase.New(Global.Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
+      Me.IsSingleInstance = False
+      Me.EnableVisualStyles = True
+      Me.SaveMySettingsOnExit = True
+      Me.ShutDownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
+    End Sub
+
+    <Global.System.Diagnostics.DebuggerStepThroughAttribute()>
+    Protected Overrides Sub OnCreateMainForm()
+      Me.MainForm = Global.FiscalPrinter.FormMain
+    End Sub
+  End Class
+End Namespace

@@ -1,0 +1,86 @@
+Imports System.IO
+Imports Xunit
+
+Public Class FormMainTests
+  Private Const Port As String = "/dev/ttyS93"
+  Private ReadOnly settingsFile As String =
+    Path.Combine(Path.GetDirectoryName(GetType(FormMain).Assembly.Location), "settings.dat")
+
+  ''' <summary>
+  ''' Pumps the form's messages until the condition holds or ten seconds pass.
+  ''' </summary>
+  Private Shared Sub WaitFor(condition As Func(Of Boolean))
+    Dim deadline As Date = Now.AddSeconds(10)
+    Do Until condition() OrElse Now > deadline
+      Application.DoEvents()
+      Threading.Thread.Sleep(10)
+    Loop
+  End Sub
+
+  Private Shared Function Find(Of T As Control)(form As Form, name As String) As T
+    Return DirectCast(form.Controls.Find(name, True)(0), T)
+  End Function
+
+  ''' <summary>
+  ''' Opens the tester against the stand-in, with the settings beside its assembly, and waits for the port.
+  ''' </summary>
+  Private Function OpenForm() As FormMain
+    File.WriteAllText(settingsFile, "PortName=" & Port)
+    Dim form As New FormMain()
+    form.Show()
+    WaitFor(Function() Find(Of Button)(form, "ButtonSend").Enabled)
+    Return form
+  End Function
+
+  <Fact>
+  Public Sub OpensAndSendsGetStatus()
+    Using New PrinterStandIn(Port, Path.GetTempFileName())
+      Dim form As FormMain = OpenForm()
+      Dim results = Find(Of TextBox)(form, "TextBoxResults")
+
+      Assert.Matches("^Fiscal Printer Tester \d+\.\d+\.\d+ \[DEMO\]$", form.Text)
+      Assert.Equal("Get Status", Find(Of ListView)(form, "ListViewMembers").SelectedItems(0).Text)
+      Find(Of Button)(form, "ButtonSend").PerformClick()
+      WaitFor(Function() results.Text.Contains("Document Open"))
+
+      Assert.StartsWith("Printer Status" & vbCrLf & "    Status:        0000" & vbCrLf, results.Text)
+      Assert.Contains("Fiscal Status" & vbCrLf, results.Text)
+      form.Close()
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub PrinterErrorShowsInRed()
+    Using New PrinterStandIn(Port, Path.GetTempFileName())
+      Dim form As FormMain = OpenForm()
+      Dim results = Find(Of TextBox)(form, "TextBoxResults")
+
+      Find(Of ListView)(form, "ListViewMembers").Items.Cast(Of ListViewItem)().
+        First(Function(i) i.Text = "Non Fiscal Doc Add Line").Selected = True
+      Dim text = Find(Of Panel)(form, "PanelParams").Controls(0).Controls.OfType(Of TextBox)().Single()
+      text.Text = New String("x"c, 41)
+      Find(Of Button)(form, "ButtonSend").PerformClick()
+      WaitFor(Function() results.ForeColor = Color.Red)
+
+      Assert.Equal(Color.Red, results.ForeColor)
+      Assert.Matches("Status: +8010", results.Text)
+      form.Close()
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub ClosingSavesTheCombosSettings()
+    Using New PrinterStandIn(Port, Path.GetTempFileName())
+      Dim form As FormMain = OpenForm()
+
+      Find(Of ComboBox)(form, "ComboBoxBaudRate").SelectedItem = "B19200"
+      Find(Of ComboBox)(form, "ComboBoxPrinterModel").SelectedItem = "ARGENTINE"
+      form.Close()
+
+      Dim saved = File.ReadAllText(settingsFile)
+      Assert.Contains("PortName=" & Port, saved)
+      Assert.Contains("BaudRate=B19200", saved)
+      Assert.Contains("PrinterModel=ARGENTINE", saved)
+    End Using
+  End Sub
+End Class
