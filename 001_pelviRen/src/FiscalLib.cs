@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.IO.Ports;
 using System.Linq;
@@ -72,7 +73,7 @@ namespace pelviRen
               "FiscalMemoryFull", "FiscalMemoryAlmostFull", null, "Fiscalized", null, null, "DocumentOpen" };
         private const int FiscalStatusErrors = 0x00FB;
 
-        private readonly SerialPort port = new SerialPort("COM1", 9600, Parity.None, 8, StopBits.One) { ReadTimeout = ReplyTimeout };
+        private readonly SerialPort port = new SerialPort("COM1", 9600, Parity.None, 8, StopBits.One);
         private byte sequence = 0x7F;
         private volatile bool busy;
 
@@ -298,11 +299,17 @@ namespace pelviRen
             }
         }
 
+        // Waits for the next byte for at most the reply timeout. SerialPort.ReadTimeout is not used: Mono restarts
+        // its wait whenever the thread is interrupted, as a garbage collection does, so it may never run out.
         private byte ReadByte()
         {
-            int b = port.ReadByte();
-            if (b < 0) throw new IOException("The port was closed");
-            return (byte)b;
+            var waited = Stopwatch.StartNew();
+            while (port.BytesToRead == 0)
+            {
+                if (waited.ElapsedMilliseconds > ReplyTimeout) throw new TimeoutException();
+                Thread.Sleep(10);
+            }
+            return (byte)port.ReadByte();
         }
 
         private static Dictionary<string, string> DecodeStatus(string hex, int word, string[] bitNames)

@@ -2,9 +2,16 @@ Imports System.IO
 Imports Xunit
 
 Public Class FormMainTests
+  Implements IDisposable
+
   Private Const Port As String = "/dev/ttyS93"
+  Private ReadOnly printer As New PrinterStandIn(Port, Path.GetTempFileName())
   Private ReadOnly settingsFile As String =
     Path.Combine(Path.GetDirectoryName(GetType(FormMain).Assembly.Location), "settings.dat")
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    printer.Dispose()
+  End Sub
 
   ''' <summary>
   ''' Pumps the form's messages until the condition holds or ten seconds pass.
@@ -34,53 +41,64 @@ Public Class FormMainTests
 
   <Fact>
   Public Sub OpensAndSendsGetStatus()
-    Using New PrinterStandIn(Port, Path.GetTempFileName())
-      Dim form As FormMain = OpenForm()
-      Dim results = Find(Of TextBox)(form, "TextBoxResults")
+    Dim form As FormMain = OpenForm()
+    Dim results = Find(Of TextBox)(form, "TextBoxResults")
 
-      Assert.Matches("^Fiscal Printer Tester \d+\.\d+\.\d+ \[DEMO\]$", form.Text)
-      Assert.Equal("Get Status", Find(Of ListView)(form, "ListViewMembers").SelectedItems(0).Text)
-      Find(Of Button)(form, "ButtonSend").PerformClick()
-      WaitFor(Function() results.Text.Contains("Document Open"))
+    Assert.Matches("^Fiscal Printer Tester \d+\.\d+\.\d+ \[DEMO\]$", form.Text)
+    Assert.Equal("Get Status", Find(Of ListView)(form, "ListViewMembers").SelectedItems(0).Text)
+    Find(Of Button)(form, "ButtonSend").PerformClick()
+    WaitFor(Function() results.Text.Contains("Document Open"))
 
-      Assert.StartsWith("Printer Status" & vbCrLf & "    Status:        0000" & vbCrLf, results.Text)
-      Assert.Contains("Fiscal Status" & vbCrLf, results.Text)
-      form.Close()
-    End Using
+    Assert.StartsWith("Printer Status" & vbCrLf & "    Status:        0000" & vbCrLf, results.Text)
+    Assert.Contains("Fiscal Status" & vbCrLf, results.Text)
+    form.Close()
+  End Sub
+
+  ''' <summary>
+  ''' Selects a command by its shown name, fills its one text field and sends it.
+  ''' </summary>
+  Private Shared Sub Send(form As FormMain, command As String, value As String)
+    Find(Of ListView)(form, "ListViewMembers").Items.Cast(Of ListViewItem)().First(Function(i) i.Text = command).Selected = True
+    Find(Of Panel)(form, "PanelParams").Controls(0).Controls.OfType(Of TextBox)().Single().Text = value
+    Find(Of Button)(form, "ButtonSend").PerformClick()
   End Sub
 
   <Fact>
   Public Sub PrinterErrorShowsInRed()
-    Using New PrinterStandIn(Port, Path.GetTempFileName())
-      Dim form As FormMain = OpenForm()
-      Dim results = Find(Of TextBox)(form, "TextBoxResults")
+    Dim form As FormMain = OpenForm()
+    Dim results = Find(Of TextBox)(form, "TextBoxResults")
 
-      Find(Of ListView)(form, "ListViewMembers").Items.Cast(Of ListViewItem)().
-        First(Function(i) i.Text = "Non Fiscal Doc Add Line").Selected = True
-      Dim text = Find(Of Panel)(form, "PanelParams").Controls(0).Controls.OfType(Of TextBox)().Single()
-      text.Text = New String("x"c, 41)
-      Find(Of Button)(form, "ButtonSend").PerformClick()
-      WaitFor(Function() results.ForeColor = Color.Red)
+    Send(form, "Non Fiscal Doc Add Line", New String("x"c, 41))
+    WaitFor(Function() results.ForeColor = Color.Red)
 
-      Assert.Equal(Color.Red, results.ForeColor)
-      Assert.Matches("Status: +8010", results.Text)
-      form.Close()
-    End Using
+    Assert.Equal(Color.Red, results.ForeColor)
+    Assert.Matches("Status: +8010", results.Text)
+    form.Close()
+  End Sub
+
+  <Fact>
+  Public Sub ValueThatDoesNotConvertShowsInMagenta()
+    Dim form As FormMain = OpenForm()
+    Dim results = Find(Of TextBox)(form, "TextBoxResults")
+
+    Send(form, "Line Feed", "abc")
+
+    Assert.Equal(Color.Magenta, results.ForeColor)
+    Assert.Contains("cannot be converted", results.Text)
+    form.Close()
   End Sub
 
   <Fact>
   Public Sub ClosingSavesTheCombosSettings()
-    Using New PrinterStandIn(Port, Path.GetTempFileName())
-      Dim form As FormMain = OpenForm()
+    Dim form As FormMain = OpenForm()
 
-      Find(Of ComboBox)(form, "ComboBoxBaudRate").SelectedItem = "B19200"
-      Find(Of ComboBox)(form, "ComboBoxPrinterModel").SelectedItem = "ARGENTINE"
-      form.Close()
+    Find(Of ComboBox)(form, "ComboBoxBaudRate").SelectedItem = "B19200"
+    Find(Of ComboBox)(form, "ComboBoxPrinterModel").SelectedItem = "ARGENTINE"
+    form.Close()
 
-      Dim saved = File.ReadAllText(settingsFile)
-      Assert.Contains("PortName=" & Port, saved)
-      Assert.Contains("BaudRate=B19200", saved)
-      Assert.Contains("PrinterModel=ARGENTINE", saved)
-    End Using
+    Dim saved = File.ReadAllText(settingsFile)
+    Assert.Contains("PortName=" & Port, saved)
+    Assert.Contains("BaudRate=B19200", saved)
+    Assert.Contains("PrinterModel=ARGENTINE", saved)
   End Sub
 End Class
