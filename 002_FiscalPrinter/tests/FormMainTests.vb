@@ -63,28 +63,22 @@ Public Class FormMainTests
     Find(Of Button)(form, "ButtonSend").PerformClick()
   End Sub
 
-  <Fact>
-  Public Sub PrinterErrorShowsInRed()
+  ''' <summary>
+  ''' A printer error comes back through the Error event in red; a value that does not convert fails the
+  ''' call itself and shows its message in magenta.
+  ''' </summary>
+  <Theory>
+  <InlineData("Non Fiscal Doc Add Line", "12345678901234567890123456789012345678901", "Red", "Status: +8010")>
+  <InlineData("Line Feed", "abc", "Magenta", "cannot be converted")>
+  Public Sub FailureShowsInColour(command As String, value As String, colour As String, expected As String)
     Dim form As FormMain = OpenForm()
     Dim results = Find(Of TextBox)(form, "TextBoxResults")
 
-    Send(form, "Non Fiscal Doc Add Line", New String("x"c, 41))
-    WaitFor(Function() results.ForeColor = Color.Red)
+    Send(form, command, value)
+    WaitFor(Function() results.ForeColor = Color.FromName(colour))
 
-    Assert.Equal(Color.Red, results.ForeColor)
-    Assert.Matches("Status: +8010", results.Text)
-    form.Close()
-  End Sub
-
-  <Fact>
-  Public Sub ValueThatDoesNotConvertShowsInMagenta()
-    Dim form As FormMain = OpenForm()
-    Dim results = Find(Of TextBox)(form, "TextBoxResults")
-
-    Send(form, "Line Feed", "abc")
-
-    Assert.Equal(Color.Magenta, results.ForeColor)
-    Assert.Contains("cannot be converted", results.Text)
+    Assert.Equal(Color.FromName(colour), results.ForeColor)
+    Assert.Matches(expected, results.Text)
     form.Close()
   End Sub
 
