@@ -29,6 +29,8 @@ Public Class FormMain
     ' Pumps queued messages, including any Invoke the monitor thread is waiting on, before the
     ' library is disposed.
     Application.DoEvents()
+    ' Abort only asks the loop to stop: wait until it has, even inside a port call.
+    If monitorConnectionThread IsNot Nothing Then monitorConnectionThread.Join()
     '
     ' Save settings & exit.
     '
@@ -316,9 +318,10 @@ Public Class FormMain
   ''' <param name="e">Object containing fiscal printer response.</param>
   Private Sub HandleError(sender As Object, e As FiscalLib.ResponseEventArgs)
     ' Invoke in UpdateResponse returns only after the delegate has run, so its colour reset
-    ' happens first and the red set below wins.
+    ' happens first and the red set below wins. Both run on the UI thread, as the event may
+    ' come from the library's reader thread.
     UpdateResponse(sender, e)
-    TextBoxResults.ForeColor = Color.Red
+    Invoke(Sub() TextBoxResults.ForeColor = Color.Red)
   End Sub
 
   '------------------------------------------------------------------------------
@@ -336,7 +339,7 @@ Public Class FormMain
   Private Sub HandleTimeout(sender As Object, e As EventArgs)
     ' The Timeout event must pass a ResponseEventArgs; any other EventArgs makes DirectCast throw.
     UpdateResponse(sender, DirectCast(e, FiscalLib.ResponseEventArgs))
-    TextBoxResults.ForeColor = Color.Red
+    Invoke(Sub() TextBoxResults.ForeColor = Color.Red)
   End Sub
 
 

@@ -11,6 +11,7 @@ Public Class FormMainTests
 
   Public Sub Dispose() Implements IDisposable.Dispose
     printer.Dispose()
+    Control.CheckForIllegalCrossThreadCalls = False
   End Sub
 
   ''' <summary>
@@ -73,11 +74,16 @@ Public Class FormMainTests
   Public Sub FailureShowsInColour(command As String, value As String, colour As String, expected As String)
     Dim form As FormMain = OpenForm()
     Dim results = Find(Of TextBox)(form, "TextBoxResults")
+    ' As on Windows under a debugger, a control touched off the UI thread throws. The colour is then stored,
+    ' but the repaint and ForeColorChanged that follow it are lost.
+    Control.CheckForIllegalCrossThreadCalls = True
+    Dim shown As Color
+    AddHandler results.ForeColorChanged, Sub() shown = results.ForeColor
 
     Send(form, command, value)
-    WaitFor(Function() results.ForeColor = Color.FromName(colour))
+    WaitFor(Function() shown = Color.FromName(colour))
 
-    Assert.Equal(Color.FromName(colour), results.ForeColor)
+    Assert.Equal(Color.FromName(colour), shown)
     Assert.Matches(expected, results.Text)
     form.Close()
   End Sub
