@@ -59,21 +59,20 @@ namespace pelviRen
         // Inicia el servicio.
         protected override void OnStart(string[] args)
         {
-            int i, cnt;
-            string tmp;
+            int i;
+            string monitorDirectory;
             EventLog.WriteEntry("Initializing FiscalLib");
             fLib = new FiscalLib(Path.Combine(My.MyProject.Application.Info.DirectoryPath, "settings.dat"));
             fLib.CommandCompleted += HandleCommandCompleted;
             fLib.Error += HandleError;
             fLib.Timeout += HandleTimeout;
-            cnt = virtualPrinters;
-            for (i = 1; i <= cnt; i++)
+            for (i = 1; i <= virtualPrinters; i++)
             {
-                tmp = Path.Combine(My.MyProject.Computer.FileSystem.SpecialDirectories.Temp, string.Format("FiscalPrinter{0}", i));
-                monitorDirectories.Add(tmp);
-                if (!Directory.Exists(tmp))
+                monitorDirectory = Path.Combine(My.MyProject.Computer.FileSystem.SpecialDirectories.Temp, string.Format("FiscalPrinter{0}", i));
+                monitorDirectories.Add(monitorDirectory);
+                if (!Directory.Exists(monitorDirectory))
                 {
-                    Directory.CreateDirectory(tmp);
+                    Directory.CreateDirectory(monitorDirectory);
                 }
             }
 
@@ -82,8 +81,7 @@ namespace pelviRen
             string monitorDirText;
 
             monitorDirText = "Working Parameters:\r\n" + "COM Port: " + fLib.PortName + "\r\n" + "Baud Rate: " + fLib.BaudRate.ToString() + "\r\n" + "Parity: " + fLib.Parity.ToString() + "\r\n" + "Stop Bits: " + fLib.StopBits.ToString() + "\r\n" + "Printer: " + fLib.PrinterModel.ToString() + "\r\n";
-            cnt = virtualPrinters;
-            for (i = 1; i <= cnt; i++)
+            for (i = 1; i <= virtualPrinters; i++)
             {
                 monitorDirText += "Monitoring Directory: " + monitorDirectories[i - 1] + "\r\n";
             }
@@ -102,8 +100,7 @@ namespace pelviRen
 
             EventLog.WriteEntry(monitorDirText);
             EventLog.WriteEntry("Preparing Pending Printing Jobs");
-            cnt = virtualPrinters;
-            for (i = 1; i <= cnt; i++)
+            for (i = 1; i <= virtualPrinters; i++)
             {
                 FileSystemWatcher folderWatch;
                 var foldercontents = new DirectoryInfo(monitorDirectories[i - 1]).GetFiles("*.fpp");
@@ -127,20 +124,17 @@ namespace pelviRen
         // Detiene el servicio.
         protected override void OnStop()
         {
-            int i, cnt;
+            int i;
             EventLog.WriteEntry("Terminating main thread loop and disposing objects");
             if (queueProcessorThread != null)
             {
                 queueProcessorThread.Abort();
             }
+            for (i = 1; i <= virtualPrinters; i++)
             {
-                cnt = virtualPrinters;
-                for (i = 1; i <= cnt; i++)
+                if (folderWatchers[i - 1] != null)
                 {
-                    if (folderWatchers[i - 1] != null)
-                    {
-                        folderWatchers[i - 1].Dispose();
-                    }
+                    folderWatchers[i - 1].Dispose();
                 }
             }
             if (fLib != null)
@@ -230,9 +224,8 @@ namespace pelviRen
             }
             else
             {
-                int i, cnt;
-                cnt = virtualPrinters;
-                for (i = 1; i <= cnt; i++)
+                int i;
+                for (i = 1; i <= virtualPrinters; i++)
                 {
                     var foldercontents = new DirectoryInfo(monitorDirectories[i - 1]).GetFiles("*.fpp");
                     for (var ii = 0; ii < foldercontents.Length; ii++)
@@ -257,27 +250,27 @@ namespace pelviRen
             currentJobResult = new StreamWriter(currentJobResultFileName);
             currentJobResult.WriteLine("Processing Print Job: " + currentJobFileInfo.Name);
             currentJobResult.WriteLine();
-            string[] commentLines = null;
+            string[] jobLines = null;
             int retries = 0;
-            Exception ex1 = null;
+            Exception readError = null;
             do
             {
                 try
                 {
-                    commentLines = File.ReadAllLines(pendingFiles.Peek());
+                    jobLines = File.ReadAllLines(pendingFiles.Peek());
                     break;
                 }
-                catch (Exception ex2)
+                catch (Exception ex)
                 {
                     Thread.Sleep(100);
-                    ex1 = ex2;
+                    readError = ex;
                     retries += 1;
                 }
             }
             while (retries < 5);
             if (retries >= 5)
             {
-                CloseJob(false, ex1.Message);
+                CloseJob(false, readError.Message);
                 return;
             }
 
@@ -287,12 +280,11 @@ namespace pelviRen
                 Assembly currentAssembly = Assembly.GetAssembly(fLibType);
               
                 List<object> fLibParams = new List<object>();
-                int cnt = commentLines.Length - 1;
-                for (i = 0; i <= cnt; i++)
+                for (i = 0; i < jobLines.Length; i++)
                 {
                     if (paused)
                     {
-                        if (commentLines[i].Contains("ENABLE"))
+                        if (jobLines[i].Contains("ENABLE"))
                         {
                             paused = false;
                             currentJobResult.WriteLine("Connection Restarted");
@@ -303,38 +295,32 @@ namespace pelviRen
                             continue;
                         }
                     }
-                    if (commentLines[i].StartsWith("> "))
+                    if (jobLines[i].StartsWith("> "))
                     {
                         // Process invoke command
-                        string memberName = commentLines[i].Substring(2).Trim();
+                        string memberName = jobLines[i].Substring(2).Trim();
                         fLibParams.Clear();
-                        int cnt2 = commentLines.Length - 1;
-                        int p = i + 1;
-                        for (int j = p; j <= cnt2; j++)
+                        for (int j = i + 1; j < jobLines.Length; j++)
                         {
                             // Add Parameters
-                            if (commentLines[j].StartsWith(">>"))
+                            if (jobLines[j].StartsWith(">>"))
                             {
-
+                                string str;
+                                if (jobLines[j].Length < 3)
                                 {
-                               
-                                    string str;
-                                    if (commentLines[j].Length < 3)
-                                    {                                
-                                        str = "";
-                                    }
-                                    else
-                                    {
-                                        str = commentLines[j].Substring(3);
-                                    }
-                                    if (str == "")
-                                    {
-                                        fLibParams.Add(null);
-                                    }
-                                    else
-                                    {
-                                        fLibParams.Add(str);
-                                    }
+                                    str = "";
+                                }
+                                else
+                                {
+                                    str = jobLines[j].Substring(3);
+                                }
+                                if (str == "")
+                                {
+                                    fLibParams.Add(null);
+                                }
+                                else
+                                {
+                                    fLibParams.Add(str);
                                 }
                             }
                             else
@@ -388,8 +374,7 @@ namespace pelviRen
                         }
                         try
                         {
-                            int cnt3 = fLibMethodParams.Count() - 1;
-                            for (paramIndex = 0; paramIndex <= cnt3; paramIndex++)
+                            for (paramIndex = 0; paramIndex < fLibMethodParams.Length; paramIndex++)
                             {
                                 if (fLibParams[paramIndex] == null)
                                 {
@@ -422,9 +407,7 @@ namespace pelviRen
                                 }
                                 else
                                 {
-                               
-                                        fLibParams[paramIndex] = Conversion.CTypeDynamic(fLibParams[paramIndex], fLibMethodParams[paramIndex].ParameterType);
-                                    
+                                    fLibParams[paramIndex] = Conversion.CTypeDynamic(fLibParams[paramIndex], fLibMethodParams[paramIndex].ParameterType);
                                 }
 
                             }
@@ -461,29 +444,28 @@ namespace pelviRen
                             break;
                         }
                     }
-                    else if (commentLines[i].StartsWith("***"))
+                    else if (jobLines[i].StartsWith("***"))
                     {
-                        if (commentLines[i].Contains("DISABLE"))
+                        if (jobLines[i].Contains("DISABLE"))
                         {
                             paused = true;
                             fLib.Disconnect();
                             currentJobResult.WriteLine("Connection Suspended");
                         }
-                        else if (commentLines[i].Contains("BOOKING"))
+                        else if (jobLines[i].Contains("BOOKING"))
                         {
-                            ApplicationLoader.PROCESS_INFORMATION z = default(ApplicationLoader.PROCESS_INFORMATION);
+                            ApplicationLoader.PROCESS_INFORMATION processInfo = default(ApplicationLoader.PROCESS_INFORMATION);
                             if (File.Exists(bookkeepingFile))
                             {
                                 paused = true;
                                 fLib.Disconnect();
-                                ApplicationLoader.StartProcessAndBypassUAC(bookkeepingFile, ref z);
-                                var tmp = Process.GetProcessById((int)z.dwProcessId);
-                                tmp.WaitForExit();
+                                ApplicationLoader.StartProcessAndBypassUAC(bookkeepingFile, ref processInfo);
+                                Process.GetProcessById((int)processInfo.dwProcessId).WaitForExit();
                                 paused = false;
                             }
 
                         }
-                        else if (commentLines[i].Contains("PARAMS"))
+                        else if (jobLines[i].Contains("PARAMS"))
                         {
                             currentJobResult.WriteLine(">> Service Parameters");
                             currentJobResult.WriteLine(string.Format(">> Version: {0}.{1}.{2}", My.MyProject.Application.Info.Version.Major, My.MyProject.Application.Info.Version.Minor, My.MyProject.Application.Info.Version.Build));
@@ -492,8 +474,7 @@ namespace pelviRen
                             currentJobResult.WriteLine(">> Parity: " + fLib.Parity.ToString());
                             currentJobResult.WriteLine(">> Stop Bits: " + fLib.StopBits.ToString());
                             currentJobResult.WriteLine(">> Printer: " + fLib.PrinterModel.ToString());
-                            int cnt2 = virtualPrinters;
-                            for (int j = 1; j <= cnt2; j++)
+                            for (int j = 1; j <= virtualPrinters; j++)
                             {
                                 currentJobResult.WriteLine(">> Folder " + j + ": " + monitorDirectories[j - 1]);
                             }
@@ -530,19 +511,16 @@ namespace pelviRen
 
         private bool IsStringEmpty(string value)
         {
-            int i, cnt;
+            int i;
             if (value == null)
             {
                 return true;
             }
+            for (i = 0; i < value.Length; i++)
             {
-                cnt = checked(value.Length - 1);
-                for (i = 0; i <= cnt; i++)
+                if (value[i] != ' ')
                 {
-                    if (!Operators.CompareString(Conversions.ToString(value[i]), " ", false).Equals(0))
-                    {
-                        return false;
-                    }
+                    return false;
                 }
             }
             return true;
@@ -572,14 +550,14 @@ namespace pelviRen
         private void WriteCommandResponse()
         {
             currentJobResult.WriteLine();
-            foreach (KeyValuePair<string, Dictionary<string, string>> itr in fLib.CommandResponse)
+            foreach (KeyValuePair<string, Dictionary<string, string>> section in fLib.CommandResponse)
             {
-                currentJobResult.WriteLine("> {0}", itr.Key);
-                if (itr.Value.Any())
+                currentJobResult.WriteLine("> {0}", section.Key);
+                if (section.Value.Any())
                 {
-                    foreach (KeyValuePair<string, string> itr2 in itr.Value)
+                    foreach (KeyValuePair<string, string> field in section.Value)
                     {
-                        currentJobResult.WriteLine(">> {0}:{1}", itr2.Key, itr2.Value);
+                        currentJobResult.WriteLine(">> {0}:{1}", field.Key, field.Value);
                     }
                 }
             }
@@ -590,7 +568,7 @@ namespace pelviRen
         {
             if (currentJobResult != null)
             {
-                if (!Operators.CompareString(message, "", false).Equals(0))
+                if (message != "")
                 {
                     currentJobResult.WriteLine(message);
                 }
@@ -603,41 +581,39 @@ namespace pelviRen
                     currentJobResult.WriteLine("Print Job '" + currentJobFileInfo.Name + "' Failed");
                 }
                 currentJobResult.Close();
-                string fpr = Path.Combine(currentJobFileInfo.Directory.FullName, currentJobFileInfo.Name.Replace(currentJobFileInfo.Extension, "") + ".rsp");
+                string responseFileName = Path.Combine(currentJobFileInfo.Directory.FullName, currentJobFileInfo.Name.Replace(currentJobFileInfo.Extension, "") + ".rsp");
                 try
                 {
-                    if (File.Exists(fpr))
-                        File.Delete(fpr);
-                    File.Move(currentJobResultFileName, fpr);
-                    BackupFile(fpr);
+                    if (File.Exists(responseFileName))
+                        File.Delete(responseFileName);
+                    File.Move(currentJobResultFileName, responseFileName);
+                    BackupFile(responseFileName);
                 }
                 catch (Exception ex)
                 {
                     EventLog.WriteEntry("Job file processing error: " + ex.Message, EventLogEntryType.Error);
                 }
+                int retries = 0;
+                string lastError = "";
+                do
                 {
-                    int retries = 0;
-                    string lastError = "";
-                    do
+                    try
                     {
-                        try
-                        {
-                            currentJobFileInfo.Delete();
-                            lastError = "";
-                            break;
-                        }
-                        catch (Exception ex)
-                        {
-                            lastError = ex.Message;
-                            Thread.Sleep(100);
-                            retries += 1;
-                        }
+                        currentJobFileInfo.Delete();
+                        lastError = "";
+                        break;
                     }
-                    while (retries < 5);
-                    if (!Operators.CompareString(lastError, "", false).Equals(0))
+                    catch (Exception ex)
                     {
-                        EventLog.WriteEntry("Unable to delete job file: " + lastError, EventLogEntryType.Error);
+                        lastError = ex.Message;
+                        Thread.Sleep(100);
+                        retries += 1;
                     }
+                }
+                while (retries < 5);
+                if (lastError != "")
+                {
+                    EventLog.WriteEntry("Unable to delete job file: " + lastError, EventLogEntryType.Error);
                 }
                 currentJobResult.Dispose();
                 currentJobResult = null;
