@@ -503,16 +503,16 @@ Public Class FormMain
           End Try
         End If
       ElseIf TypeOf ctrl Is ComboBox Then
-        Dim tb As ComboBox = DirectCast(ctrl, ComboBox)
-        If tb.Tag.Equals(p) Then
+        Dim combo As ComboBox = DirectCast(ctrl, ComboBox)
+        If combo.Tag.Equals(p) Then
           Try
             If p.ParameterType Is GetType(Boolean) Then
-              Return [Boolean].Parse(tb.Text)
+              Return [Boolean].Parse(combo.Text)
             Else
-              Return [Enum].Parse(p.ParameterType, tb.Text)
+              Return [Enum].Parse(p.ParameterType, combo.Text)
             End If
           Catch
-            Return tb.Text
+            Return combo.Text
           End Try
         End If
       End If
